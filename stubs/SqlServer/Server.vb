@@ -4,6 +4,8 @@
 'Usage: mono SqlServer.exe [port, 1433 if none] [SQL script files to run at start, in order]
 Public Module Server
     Private db As SqliteConnection
+    Private ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
+    Private ReadOnly SelectTop As New Regex("\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)
 
     Sub Main(args As String())
         Start(args)
@@ -46,7 +48,8 @@ Public Module Server
                     Do
                         header = ReadFull(s, 8)
                         If header Is Nothing Then Exit Sub
-                        msg.Write(ReadFull(s, header(2) * 256 + header(3) - 8), 0, header(2) * 256 + header(3) - 8)
+                        Dim body = ReadFull(s, header(2) * 256 + header(3) - 8)
+                        msg.Write(body, 0, body.Length)
                     Loop Until (header(1) And 1) = 1
                     Dim m = msg.ToArray()
                     Select Case header(0)
@@ -92,7 +95,7 @@ Public Module Server
     Private Function LoginReply() As Byte()
         Dim ms As New MemoryStream, w As New BinaryWriter(ms), name = "SQL Server stand-in"
         w.Write(CByte(&HE3)) : w.Write(CShort(8)) : w.Write(CByte(7)) 'ENVCHANGE: collation
-        w.Write(CByte(5)) : w.Write(New Byte() {9, 4, &HD0, 0, &H34}) : w.Write(CByte(0))
+        w.Write(CByte(5)) : w.Write(Collation) : w.Write(CByte(0))
         w.Write(CByte(&HAD)) : w.Write(CShort(10 + name.Length * 2)) : w.Write(CByte(1)) 'LOGINACK
         w.Write(New Byte() {&H74, 0, 0, 4}) : BVarchar(w, name) : w.Write(New Byte() {14, 0, 0, 0})
         Done(w, 0, 0, 0)
@@ -154,7 +157,7 @@ Public Module Server
             End If
             w.Write(0) : w.Write(CShort(1)) : w.Write(kind(c))
             If kind(c) = &HE7 Then
-                w.Write(CShort(8000)) : w.Write(New Byte() {9, 4, &HD0, 0, &H34})
+                w.Write(CShort(8000)) : w.Write(Collation)
             Else
                 w.Write(CByte(8))
             End If
@@ -182,7 +185,7 @@ Public Module Server
     'where that select ends: at the parenthesis that closes it, at ";" or at the end of the batch
     Public Function Rewrite(sql As String) As String
         sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
-        Dim m = Regex.Match(sql, "\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)
+        Dim m = SelectTop.Match(sql)
         While m.Success
             Dim i = m.Index + m.Length, depth = 0, quoted = False
             Do While i < sql.Length
@@ -194,7 +197,7 @@ Public Module Server
             Loop
             sql = sql.Substring(0, m.Index) & "select " & sql.Substring(m.Index + m.Length, i - m.Index - m.Length) &
                 " limit " & m.Groups(1).Value & sql.Substring(i)
-            m = Regex.Match(sql, "\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)
+            m = SelectTop.Match(sql)
         End While
         Return sql
     End Function
