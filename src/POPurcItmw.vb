@@ -20,14 +20,14 @@ Public Class POPurcItmw
         Dim keyCode As System.Windows.Forms.Keys = CType(msg.WParam.ToInt32(), System.Windows.Forms.Keys)
         Select Case keyCode
             Case Keys.Enter
-                Dim s1 As String = Me.ActiveControl.[GetType]().Name.Trim().ToString().ToUpper()
-                If s1 = "TextBox".ToUpper() Then
+                Dim controlType As String = Me.ActiveControl.[GetType]().Name.Trim().ToString().ToUpper()
+                If controlType = "TextBox".ToUpper() Then
                     System.Windows.Forms.SendKeys.Send("{tab}")
                     Return True
-                ElseIf s1 = "ComboBox".ToUpper() Then
+                ElseIf controlType = "ComboBox".ToUpper() Then
                     System.Windows.Forms.SendKeys.Send("{tab}")
                     Return True
-                ElseIf s1 = "DateTimePicker".ToUpper() Then
+                ElseIf controlType = "DateTimePicker".ToUpper() Then
                     System.Windows.Forms.SendKeys.Send("{tab}")
                     Return True
                 End If
@@ -36,7 +36,7 @@ Public Class POPurcItmw
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
-    Private Sub GLChrtCtrl_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub POPurcItmw_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         Dim NewLeft As Integer, NewTop As Integer
         Dim rcScreen As Rectangle = Screen.FromControl(Me).WorkingArea
         NewTop = rcScreen.Top + CInt(rcScreen.Height / 2 - Me.Height / 2)
@@ -45,7 +45,7 @@ Public Class POPurcItmw
         Left = CInt(NewLeft)
     End Sub
 
-    Private Sub GLTranlist_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub POPurcItmw_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim RelVer As String = "", mAppln As String
         mAppln = Me.GetType.Assembly.GetName.Name
         mAppln = mAppln + ".dll"
@@ -86,7 +86,7 @@ Public Class POPurcItmw
         BranDefault.Visible = snoofbranches > 1
     End Sub
 
-    Private Sub h_itemcdfm_Click(sender As Object, e As EventArgs) Handles h_itemcode.Click
+    Private Sub h_itemcode_Click(sender As Object, e As EventArgs) Handles h_itemcode.Click
         itemcode.Text = HelpShow("itemcode", Me.Name, itemcode.Text, "itemcode", sBranCode, "")
         itemcode.Focus()
     End Sub
@@ -96,14 +96,14 @@ Public Class POPurcItmw
         acctcode.Focus()
     End Sub
 
-    Private Sub itemcdfm_KeyDown(sender As Object, e As KeyEventArgs) Handles itemcode.KeyDown
+    Private Sub itemcode_KeyDown(sender As Object, e As KeyEventArgs) Handles itemcode.KeyDown
         If e.KeyCode = Keys.F2 Then
             itemcode.Text = HelpShow("itemcode", Me.Name, itemcode.Text, "itemcode", sBranCode, "")
             itemcode.Focus()
         End If
     End Sub
 
-    Private Sub acctcdto_KeyDown(sender As Object, e As KeyEventArgs) Handles acctcode.KeyDown
+    Private Sub acctcode_KeyDown(sender As Object, e As KeyEventArgs) Handles acctcode.KeyDown
         If e.KeyCode = Keys.F2 Then
             acctcode.Text = HelpShow("acctcode", Me.Name, acctcode.Text, "acctcode", sBranCode, "")
             acctcode.Focus()
@@ -284,8 +284,8 @@ Public Class POPurcItmw
         htmlTable.Append("<br />")
         Dim allowColumns As String = ""
         allowColumns = "ROWID,ITEMCODE,ITEMDESC,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
-        Dim HideColumns As String = ""
-        HideColumns = "ROWID,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
+        Dim NumericColumns As String = ""
+        NumericColumns = "ROWID,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
         htmlTable.Append("<p class='ex1'>")
         htmlTable.Append("<table width='100%' align='center' border='1px' cellpadding='5' cellspacing='0' ")
         htmlTable.Append("style='border: solid 1px blue; font-size: x-small;'>")
@@ -302,7 +302,7 @@ Public Class POPurcItmw
             htmlTable.Append("<tr align='left' valign='top'>")
             For x = 0 To DataGridView1.Columns.Count - 1
                 If allowColumns.Contains(DataGridView1.Columns(x).Name.ToUpper()) Then
-                    If HideColumns.Contains(DataGridView1.Columns(x).Name.ToUpper()) Then
+                    If NumericColumns.Contains(DataGridView1.Columns(x).Name.ToUpper()) Then
                         htmlTable.Append("<td align='right' valign='top' style='border: solid 1px blue;'>")
                         If IsDBNull(DataGridView1.Rows(i).Cells(x).Value) Then
                             htmlTable.Append("&nbsp")
@@ -344,7 +344,7 @@ Public Class POPurcItmw
         Return contents
     End Function
 
-    Private Sub GLTranlist_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub POPurcItmw_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         Me.Cursor = System.Windows.Forms.Cursors.Default
     End Sub
 
