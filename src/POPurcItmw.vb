@@ -20,7 +20,7 @@ Public Class POPurcItmw
         Dim keyCode As System.Windows.Forms.Keys = CType(msg.WParam.ToInt32(), System.Windows.Forms.Keys)
         Select Case keyCode
             Case Keys.Enter
-                Dim controlType As String = Me.ActiveControl.[GetType]().Name.Trim().ToString().ToUpper()
+                Dim controlType As String = Me.ActiveControl.GetType().Name.ToUpper()
                 If controlType = "TextBox".ToUpper() Then
                     System.Windows.Forms.SendKeys.Send("{tab}")
                     Return True
@@ -41,8 +41,8 @@ Public Class POPurcItmw
         Dim rcScreen As Rectangle = Screen.FromControl(Me).WorkingArea
         NewTop = rcScreen.Top + CInt(rcScreen.Height / 2 - Me.Height / 2)
         NewLeft = rcScreen.Left + CInt(rcScreen.Width / 2 - Me.Width / 2)
-        Top = CInt(NewTop)
-        Left = CInt(NewLeft)
+        Top = NewTop
+        Left = NewLeft
     End Sub
 
     Private Sub POPurcItmw_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -51,7 +51,7 @@ Public Class POPurcItmw
         mAppln = mAppln + ".dll"
         If File.Exists(sComponentPath + "\" + mAppln) Then
             Dim versionInfo = FileVersionInfo.GetVersionInfo(sComponentPath + "\" + mAppln)
-            RelVer = versionInfo.FileVersion.ToString()
+            RelVer = versionInfo.FileVersion
         End If
 
 
@@ -197,7 +197,7 @@ Public Class POPurcItmw
         mQuery = mQuery & "group by dt.itemcode,y.itemdesc "
 
         dtTable = getdataseq(dsnCompType, dsnCompStr, mQuery)
-        DataGridView1.DataSource = (dtTable.DefaultView)
+        DataGridView1.DataSource = dtTable.DefaultView
 
         DataGridView1.SelectionMode = DataGridViewSelectionMode.CellSelect
         DataGridView1.ReadOnly = True
@@ -251,8 +251,7 @@ Public Class POPurcItmw
         End If
         If destout = 1 Or destout = 2 Then
             Me.Cursor = System.Windows.Forms.Cursors.Default
-            Dim body As String = ""
-            body = ConvertToHtmlFile()
+            Dim body As String = ConvertToHtmlFile()
             Me.Cursor = System.Windows.Forms.Cursors.Default
             Dim frmShow As New ShowHTMLRpt
             With frmShow
@@ -263,7 +262,6 @@ Public Class POPurcItmw
     End Sub
 
     Private Function ConvertToHtmlFile() As String
-        Dim contents As String = ""
         Dim htmlTable As StringBuilder = New StringBuilder()
         Dim i As Integer, x As Integer
         htmlTable.Append("<html xmlns='http://www.w3.org/1999/xhtml'>")
@@ -282,10 +280,8 @@ Public Class POPurcItmw
         htmlTable.Append("<center><h3>Item wise Purchases</center></h3>")
         htmlTable.Append("<center><h3>For the Period : " & Format(datefm.Value, sDTDefaultFMT) & " - " & Format(dateto.Value, sDTDefaultFMT) & "</center></h3>")
         htmlTable.Append("<br />")
-        Dim allowColumns As String = ""
-        allowColumns = "ROWID,ITEMCODE,ITEMDESC,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
-        Dim NumericColumns As String = ""
-        NumericColumns = "ROWID,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
+        Dim allowColumns As String = "ROWID,ITEMCODE,ITEMDESC,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
+        Dim NumericColumns As String = "ROWID,PURQTY,PRTQTY,NETPUR,LASTPURRATE"
         htmlTable.Append("<p class='ex1'>")
         htmlTable.Append("<table width='100%' align='center' border='1px' cellpadding='5' cellspacing='0' ")
         htmlTable.Append("style='border: solid 1px blue; font-size: x-small;'>")
@@ -340,8 +336,7 @@ Public Class POPurcItmw
         htmlTable.Append("</p>")
         htmlTable.Append("</body>")
         htmlTable.Append("</html>")
-        contents = htmlTable.ToString()
-        Return contents
+        Return htmlTable.ToString()
     End Function
 
     Private Sub POPurcItmw_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
