@@ -20,7 +20,7 @@ Public Class RuleTests
         Using frm = OpenScreen()
             frm.BranAll.PerformClick()
             ShowDecember(frm)
-            'I002: November's PUR 1 (rate 25) is out of range, yet the highest PUR voucher; PUR 2 (rate 20) is
+            'I002: November's PUR 1 (3 at 25) is out of range; the last rate is PUR 2's, the highest PUR voucher
             Assert.Equal("4 0 4 20", Totals(frm, "I002"))
             'I003 has only a cancelled voucher; I001's cancelled PUR 5 (50 at 9) counts neither in qty nor rate
             Assert.Null(Totals(frm, "I003"))
